@@ -12,7 +12,7 @@ Public Class FormRemoteConStrAgente
 
 
     Public AppPath As String = Application.StartupPath
-    Public AppName As String = Process.GetCurrentProcess.MainModule.FileName.Replace(AppPath + "\", "")
+    Public AppName As String = IO.Path.GetFileName(Application.ExecutablePath)
     Public MySettingsConnectionString As String = ""
     Public MySettingsConnectionStringReal As String = ""
     Public PW2014 As String = "PW2014_PLACEHOLDER"
@@ -67,7 +67,7 @@ Public Class FormRemoteConStrAgente
 
 
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
-        Dim name As String = TextBoxServername.Text & IIf(TextBoxDDNSPW.TextLength > 0, "&pw=" & FormMain.IsEncryptString(TextBoxDDNSPW.Text, 5, True), "")
+        Dim name As String = TextBoxServername.Text & IIf(TextBoxDDNSPW.TextLength > 0, "&pw=" & IsEncryptString(TextBoxDDNSPW.Text, 5, True), "")
         constr = name & "," & TextBoxDB.Text & "," & ComboBoxPort.Text & "," & IIf(CheckBoxV14.Checked, "v14", "") & "," & ComboBoxSQLexpress.Text
         Me.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.Close()
@@ -574,7 +574,7 @@ Public Class FormRemoteConStrAgente
         If TextBoxServername.TextLength = 0 Then
             Exit Sub
         End If
-        Dim name As String = TextBoxServername.Text & IIf(TextBoxDDNSPW.TextLength > 0, "&pw=" & FormMain.IsEncryptString(TextBoxDDNSPW.Text, 5, True), "")
+        Dim name As String = TextBoxServername.Text & IIf(TextBoxDDNSPW.TextLength > 0, "&pw=" & IsEncryptString(TextBoxDDNSPW.Text, 5, True), "")
         constr = name & "," & TextBoxDB.Text & "," & ComboBoxPort.Text & "," & IIf(CheckBoxV14.Checked, "v14", "") & "," & ComboBoxSQLexpress.Text
         If constr.Length > 0 Then
             sql(CheckBoxSQLDDNS1.Checked, constr, False)
@@ -627,7 +627,7 @@ Public Class FormRemoteConStrAgente
                 Exit Sub
             End If
             If MySettingsConnectionStringReal.Length = 0 Then
-                Dim name As String = TextBoxServername.Text & IIf(TextBoxDDNSPW.TextLength > 0, "&pw=" & FormMain.IsEncryptString(TextBoxDDNSPW.Text, 5, True), "")
+                Dim name As String = TextBoxServername.Text & IIf(TextBoxDDNSPW.TextLength > 0, "&pw=" & IsEncryptString(TextBoxDDNSPW.Text, 5, True), "")
                 constr = name & "," & TextBoxDB.Text & "," & ComboBoxPort.Text & "," & IIf(CheckBoxV14.Checked, "v14", "") & "," & ComboBoxSQLexpress.Text
                 sql(CheckBoxSQLDDNS1.Checked, constr, False)
             End If
