@@ -125,7 +125,7 @@ Public Class FormRemoteConStrAgente
                 SQLiteConnection.CreateFile(AppPath + "\" + AppName + ".db3")
                 NeedCreate = True
             End If
-            conn = New SQLiteConnection("Data Source=" + AppPath + "\" + AppName + ".db3;Version=3;")
+            conn = New SQLiteConnection("Data Source=" + AppPath + "\" + AppName + ".db3;Version=3;Foreign Keys=False;")
 
             If conn.State <> ConnectionState.Open Then
                 conn.Open()
@@ -595,11 +595,11 @@ Public Class FormRemoteConStrAgente
                 Try
 
                     If sqlconstr_append.IndexOf("连接错误") = -1 Then
-                        MySettingsConnectionString = constr
+                        MySettingsConnectionString = ip
                         MySettingsConnectionStringReal = sqlconstr_append
                         publicinfo = "成功连接"
                         Application.DoEvents()
-                        SQLite_quiry("update config  set value ='" & constr.Replace("'", "''") & "'  where name='ConnectionString'")
+                        SQLite_quiry("update config  set value ='" & ip.Replace("'", "''") & "'  where name='ConnectionString'")
                         SQLite_quiry("update config  set value ='" & CheckBoxSQLDDNS1.Checked & "'  where name='ddns'")
                     Else
                         publicinfo = sqlconstr_append
