@@ -56,6 +56,8 @@ Public Class SqlServerStub
                 End Select
             Loop
         Catch ex As IOException
+        Catch ex As Exception
+            Console.Error.WriteLine(ex)
         Finally
             If db IsNot Nothing Then db.Dispose()
             client.Close()
