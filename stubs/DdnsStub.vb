@@ -2,33 +2,17 @@
 ' GET /sql/?user=U&pw=P answers the address registered for U when P matches, else an empty body.
 ' Requests come in proxy form (absolute URL in the request line) as well as in plain form.
 Public Class DdnsStub
-    Private ReadOnly listener As TcpListener
+    Inherits TcpStub
+
     Private ReadOnly users As Dictionary(Of String, String())
 
     ' users: name -> {password, address}
     Public Sub New(port As Integer, users As Dictionary(Of String, String()))
+        MyBase.New(port)
         Me.users = users
-        listener = New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Dim t As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
-        t.Start()
     End Sub
 
-    Public ReadOnly Property Port As Integer
-        Get
-            Return CType(listener.LocalEndpoint, IPEndPoint).Port
-        End Get
-    End Property
-
-    Private Sub AcceptLoop()
-        Do
-            Dim client As TcpClient = listener.AcceptTcpClient()
-            Dim t As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-            t.Start()
-        Loop
-    End Sub
-
-    Private Sub Serve(client As TcpClient)
+    Protected Overrides Sub Serve(client As TcpClient)
         Using client
             Dim stream As NetworkStream = client.GetStream()
             Dim reader As New StreamReader(stream, Encoding.ASCII)

@@ -6,36 +6,20 @@ Imports System.Data.SQLite
 Imports System.Text.RegularExpressions
 
 Public Class SqlServerStub
+    Inherits TcpStub
+
     Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
-    Private ReadOnly listener As TcpListener
     Private ReadOnly password As String
     Private ReadOnly scriptFolder As String
     Private ReadOnly databaseFiles As New Dictionary(Of String, String)
 
     Public Sub New(port As Integer, password As String, scriptFolder As String)
+        MyBase.New(port)
         Me.password = password
         Me.scriptFolder = scriptFolder
-        listener = New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Dim t As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
-        t.Start()
     End Sub
 
-    Public ReadOnly Property Port As Integer
-        Get
-            Return CType(listener.LocalEndpoint, IPEndPoint).Port
-        End Get
-    End Property
-
-    Private Sub AcceptLoop()
-        Do
-            Dim client As TcpClient = listener.AcceptTcpClient()
-            Dim t As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-            t.Start()
-        Loop
-    End Sub
-
-    Private Sub Serve(client As TcpClient)
+    Protected Overrides Sub Serve(client As TcpClient)
         Dim db As SQLiteConnection = Nothing
         Try
             Dim stream As NetworkStream = client.GetStream()
