@@ -416,38 +416,38 @@ Public Class FormRemoteConStrAgente
                 sqlcom = conn.CreateCommand
                 sqlcom.CommandText = "insert into Products(UserCode, BarCode, ProductName,ProductName2, PricePurchase, UnitPrice,UnitPrice2, ProductName3,Discount,Tax,QuantityPerUnit,QuantityPerUnit2nd,Picture,UnitsInStock,CategoryID,SupplierID,timestamp) values(@UserCode,@BarCode,@ProductName,@ProductName2,@PricePurchase,@UnitPrice ,@UnitPrice2,@ProductName3 ,@Discount,@Tax ,@QuantityPerUnit,@QuantityPerUnit2nd ,@Picture,@UnitsInStock ,@CategoryID,@SupplierID,@timestamp)"
                 '创建的语句一定要写对
-                Dim UserCode As String = ""
-                Dim BarCode As String = ""
-                Dim ProductName As String = ""
-                Dim ProductName3 As String = ""
-                Dim PricePurchase As Decimal = 0
-                Dim UnitPrice As Decimal = 0
-                Dim UnitPrice2 As Decimal = 0
-                Dim ProductName2 As String = ""
-                Dim Marketing As Integer = 0
-                Dim Tax As Single = 0.21
-                Dim QuantityPerUnit As Integer = 1
-                Dim QuantityPerUnit2nd As Integer = 1
-                Dim UnitsInStock As Double = 0
-                Dim Image As String = ""
-                Dim CategoryID As Integer = 0
-                Dim SupplierID As Integer = 0
-                Dim Timestamp As String = ""
-                Dim DDDD As Integer = 0
                 Dim SqlSelectString As String = "SELECT UserCode, BarCode, ProductName, ProductName2,PricePurchase,UnitPrice,UnitPrice2, ProductName3, MarketingNO,Tax,QuantityPerUnit,QuantityPerUnit2nd,UnitsInStock,Picture,CategoryID, timestamp,Discount,SupplierID FROM   Products"
                 Dim myConnection As New SqlClient.SqlConnection(MySettingsConnectionStringReal)
                 myConnection.Open()
                 Dim myCommand As New SqlCommand(SqlSelectString, myConnection)
                 Dim myReader As SqlDataReader = myCommand.ExecuteReader()
                 While myReader.Read()
+                    Dim UserCode As String = ""
+                    Dim BarCode As String = ""
+                    Dim ProductName As String = ""
+                    Dim ProductName3 As String = ""
+                    Dim PricePurchase As Decimal = 0
+                    Dim UnitPrice As Decimal = 0
+                    Dim UnitPrice2 As Decimal = 0
+                    Dim ProductName2 As String = ""
+                    Dim Marketing As Integer = 0
+                    Dim Tax As Single = 0.21
+                    Dim QuantityPerUnit As Integer = 1
+                    Dim QuantityPerUnit2nd As Integer = 1
+                    Dim UnitsInStock As Double = 0
+                    Dim Image As String = ""
+                    Dim CategoryID As Integer = 0
+                    Dim SupplierID As Integer = 0
+                    Dim Timestamp As String = ""
+                    Dim DDDD As Integer = 0
                     If Not myReader.IsDBNull(0) Then
-                        UserCode = myReader.GetString(0).Replace("'", "''")
+                        UserCode = myReader.GetString(0)
                     End If
                     If Not myReader.IsDBNull(1) Then
-                        BarCode = myReader.GetString(1).Replace("'", "''")
+                        BarCode = myReader.GetString(1)
                     End If
                     If Not myReader.IsDBNull(2) Then
-                        ProductName = myReader.GetString(2).Replace("'", "''")
+                        ProductName = myReader.GetString(2)
                     End If
                     If Not myReader.IsDBNull(3) Then
                         ProductName2 = myReader.GetString(3)
@@ -499,6 +499,7 @@ Public Class FormRemoteConStrAgente
                         SupplierID = myReader.GetInt32(17)
                     End If
 
+                    sqlcom.Parameters.Clear()
                     sqlcom.Parameters.Add("@BarCode", DbType.String).Value = BarCode
                     sqlcom.Parameters.Add("@UserCode", DbType.String).Value = UserCode
                     sqlcom.Parameters.Add("@ProductName", DbType.String).Value = ProductName
@@ -508,11 +509,11 @@ Public Class FormRemoteConStrAgente
                     sqlcom.Parameters.Add("@UnitPrice2", DbType.Double).Value = UnitPrice2
                     sqlcom.Parameters.Add("@ProductName3", DbType.String).Value = ProductName3
                     sqlcom.Parameters.Add("@Discount", DbType.Decimal).Value = DDDD
-                    sqlcom.Parameters.Add("@Tax", DbType.Decimal).Value = 0.21
+                    sqlcom.Parameters.Add("@Tax", DbType.Decimal).Value = Tax
                     sqlcom.Parameters.Add("@QuantityPerUnit", DbType.Int16).Value = QuantityPerUnit
                     sqlcom.Parameters.Add("@QuantityPerUnit2nd", DbType.Int16).Value = QuantityPerUnit2nd
                     sqlcom.Parameters.Add("@SupplierID", DbType.String).Value = SupplierID
-                    sqlcom.Parameters.Add("@UnitsInStock", DbType.Int16).Value = UnitsInStock
+                    sqlcom.Parameters.Add("@UnitsInStock", DbType.Double).Value = UnitsInStock
                     sqlcom.Parameters.Add("@CategoryID", DbType.Int16).Value = CategoryID
                     sqlcom.Parameters.Add("@Picture", DbType.String).Value = Image
                     sqlcom.Parameters.Add("@timestamp", DbType.String).Value = Now.Ticks
@@ -523,6 +524,7 @@ Public Class FormRemoteConStrAgente
 
                     End Try
                 End While
+                myConnection.Close()
                 Try
                     Dim ts As TimeSpan = sw.Elapsed
                     Dim elapsedTime As String = String.Format("{0:00}'{1:00}", ts.Minutes, ts.Seconds)
@@ -540,6 +542,10 @@ Public Class FormRemoteConStrAgente
                     MsgBox("文件不存在或者格式不能识别")
                 End Try
             Catch ex As Exception
+                If Not conn.AutoCommit Then
+                    Dim rollback As New SQLiteCommand("ROLLBACK", conn)
+                    rollback.ExecuteNonQuery()
+                End If
                 If Me.InvokeRequired Then
                     Me.Invoke(New Delegatetimer(AddressOf Me.timer), New Object() {False})
 

@@ -145,16 +145,23 @@ Public Class FormTests
         form.TextBoxServername.Text = "127.0.0.1"
         form.ComboBoxPort.Text = SqlPort.ToString()
         form.CheckBoxV14.Checked = True
+        ' A download that fails part-way leaves no open transaction that stops the next one.
+        File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "old_shop.sql"), "CREATE TABLE Products (UserCode nvarchar(50));")
+        form.TextBoxDB.Text = "old_shop"
+        form.ButtonBAK.PerformClick()
+        WaitFor(Function() form.ToolStripStatusLabel_AutoBakInfo.Text.StartsWith("备份出错"))
+        Assert.StartsWith("备份出错:", form.ToolStripStatusLabel_AutoBakInfo.Text)
+        form.TextBoxDB.Text = "ds_shop"
+        form.Button1.PerformClick()
         form.ButtonBAK.PerformClick()
         WaitFor(Function() form.ToolStripStatusLabel_AutoBakInfo.Text.EndsWith("备份完成"))
         Assert.Matches("^\d\d'\d\d 备份完成$", form.ToolStripStatusLabel_AutoBakInfo.Text)
         Dim rows As List(Of String) = Nothing
         WaitFor(Function()
-                    rows = Query(form, "select UserCode, BarCode, ProductName, UnitPrice, PricePurchase from Products order by ProductID")
+                    rows = Query(form, "select UserCode, BarCode, ProductName, UnitPrice, PricePurchase, Tax, UnitsInStock from Products order by ProductID")
                     Return rows.Count = 3
                 End Function)
-        Assert.Equal({"A001|6901234567890|可口可乐 330ml|2.5|1.2", "A002|6909876543210|矿泉水 550ml|1|0.45"}, rows.Take(2))
-        Assert.Equal("B100", rows(2).Split("|"c)(0))
+        Assert.Equal({"A001|6901234567890|可口可乐 330ml|2.5|1.2|0.21|120.5", "A002|6909876543210|矿泉水 550ml|1|0.45|0.1|80", "B100||O'Brien 饼干|3.75|0|0.21|0"}, rows)
         Assert.Empty(boxes)
         form.Close()
     End Sub
