@@ -366,10 +366,9 @@ Public Class FormRemoteConStrAgente
             End If
             Try
                 Application.DoEvents()
-                Dim sqlcom As New SQLiteCommand
-                sqlcom = conn.CreateCommand
+                Dim sqlcom As SQLiteCommand = conn.CreateCommand
                 sqlcom.CommandText = "drop table if exists [Products];"
-                Dim aaaa As Integer = sqlcom.ExecuteNonQuery()
+                sqlcom.ExecuteNonQuery()
                 sqlcom.CommandText = "create table if not exists [Products] (" & _
                 "ProductID		integer PRIMARY KEY AUTOINCREMENT NOT NULL," & _
                 "	BarCode		nvarchar(128) COLLATE NOCASE," & _
@@ -406,7 +405,7 @@ Public Class FormRemoteConStrAgente
                 "	timestamp		nvarchar(128) COLLATE NOCASE," & _
                 "    FOREIGN KEY ([SupplierID])        REFERENCES [Suppliers]([SupplierID]));"
 
-                Dim bbbb As Integer = sqlcom.ExecuteNonQuery()
+                sqlcom.ExecuteNonQuery()
                 sqlcom.CommandText = "create index if not exists ia on Products(BarCode,UserCode,ProductName)"
                 sqlcom.ExecuteNonQuery()
 
@@ -439,7 +438,7 @@ Public Class FormRemoteConStrAgente
                     Dim CategoryID As Integer = 0
                     Dim SupplierID As Integer = 0
                     Dim Timestamp As String = ""
-                    Dim DDDD As Integer = 0
+                    Dim Discount As Integer = 0
                     If Not myReader.IsDBNull(0) Then
                         UserCode = myReader.GetString(0)
                     End If
@@ -493,7 +492,7 @@ Public Class FormRemoteConStrAgente
                     End If
 
                     If Not myReader.IsDBNull(16) Then
-                        DDDD = myReader.GetInt32(16)
+                        Discount = myReader.GetInt32(16)
                     End If
                     If Not myReader.IsDBNull(17) Then
                         SupplierID = myReader.GetInt32(17)
@@ -508,7 +507,7 @@ Public Class FormRemoteConStrAgente
                     sqlcom.Parameters.Add("@UnitPrice", DbType.Double).Value = UnitPrice
                     sqlcom.Parameters.Add("@UnitPrice2", DbType.Double).Value = UnitPrice2
                     sqlcom.Parameters.Add("@ProductName3", DbType.String).Value = ProductName3
-                    sqlcom.Parameters.Add("@Discount", DbType.Decimal).Value = DDDD
+                    sqlcom.Parameters.Add("@Discount", DbType.Decimal).Value = Discount
                     sqlcom.Parameters.Add("@Tax", DbType.Decimal).Value = Tax
                     sqlcom.Parameters.Add("@QuantityPerUnit", DbType.Int16).Value = QuantityPerUnit
                     sqlcom.Parameters.Add("@QuantityPerUnit2nd", DbType.Int16).Value = QuantityPerUnit2nd
@@ -517,7 +516,7 @@ Public Class FormRemoteConStrAgente
                     sqlcom.Parameters.Add("@CategoryID", DbType.Int16).Value = CategoryID
                     sqlcom.Parameters.Add("@Picture", DbType.String).Value = Image
                     sqlcom.Parameters.Add("@timestamp", DbType.String).Value = Now.Ticks
-                    bbbb = sqlcom.ExecuteNonQuery
+                    sqlcom.ExecuteNonQuery()
                     Try
                         sync_count = sync_count - 1
                     Catch ex As Exception
