@@ -362,7 +362,7 @@ Public Class FormRemoteConStrAgente
             sync_count = IIf(IsNumeric(a), CInt(a), 0)
             If Me.InvokeRequired Then
                 publicinfo = "远程数据:" & sync_count
-                Me.Invoke(New TestDelegate(AddressOf Me.show_info), New Object() {publicinfo})
+                Me.Invoke(New ShowInfoDelegate(AddressOf Me.show_info), New Object() {publicinfo})
             End If
             Try
                 Application.DoEvents()
@@ -531,7 +531,7 @@ Public Class FormRemoteConStrAgente
                         Me.Invoke(New Delegatetimer(AddressOf Me.timer), New Object() {False})
 
                         publicinfo = elapsedTime & " 备份完成"
-                        Me.Invoke(New TestDelegate(AddressOf Me.show_info), New Object() {publicinfo})
+                        Me.Invoke(New ShowInfoDelegate(AddressOf Me.show_info), New Object() {publicinfo})
                     End If
                     sqlcom.CommandText = "COMMIT"
                     sqlcom.ExecuteNonQuery()
@@ -549,7 +549,7 @@ Public Class FormRemoteConStrAgente
                     Me.Invoke(New Delegatetimer(AddressOf Me.timer), New Object() {False})
 
                     publicinfo = "备份出错:" & ex.Message
-                    Me.Invoke(New TestDelegate(AddressOf Me.show_info), New Object() {publicinfo})
+                    Me.Invoke(New ShowInfoDelegate(AddressOf Me.show_info), New Object() {publicinfo})
                 End If
             End Try
 
@@ -558,7 +558,7 @@ Public Class FormRemoteConStrAgente
                 Me.Invoke(New Delegatetimer(AddressOf Me.timer), New Object() {False})
                 sync_count = 10
                 publicinfo = "备份出错:" & ex.Message
-                Me.Invoke(New TestDelegate(AddressOf Me.show_info), New Object() {publicinfo})
+                Me.Invoke(New ShowInfoDelegate(AddressOf Me.show_info), New Object() {publicinfo})
             End If
         Finally
 
@@ -566,13 +566,13 @@ Public Class FormRemoteConStrAgente
     End Sub
 
     
-    Private Delegate Sub TestDelegate(ByVal publicinfo As String)
+    Private Delegate Sub ShowInfoDelegate(ByVal publicinfo As String)
     Private Sub show_info(ByVal publicinfo As String)
 
         ToolStripStatusLabel_AutoBakInfo.Text = publicinfo
         Me.Text = publicinfo
     End Sub
-    Private Sub timer(ByVal publicinfo As Boolean)
+    Private Sub timer(ByVal enable As Boolean)
         Timer1.Enabled = False
     End Sub
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
@@ -616,7 +616,7 @@ Public Class FormRemoteConStrAgente
                 End Try
         End Select
         If Me.InvokeRequired Then
-            Me.Invoke(New TestDelegate(AddressOf Me.show_info), New Object() {publicinfo})
+            Me.Invoke(New ShowInfoDelegate(AddressOf Me.show_info), New Object() {publicinfo})
         Else
             show_info(publicinfo)
         End If
@@ -628,7 +628,7 @@ Public Class FormRemoteConStrAgente
             If TextBoxServername.TextLength = 0 Then
                 Me.Invoke(New Delegatetimer(AddressOf Me.timer), New Object() {False})
                 publicinfo = "请先测试连接"
-                Me.Invoke(New TestDelegate(AddressOf Me.show_info), New Object() {publicinfo})
+                Me.Invoke(New ShowInfoDelegate(AddressOf Me.show_info), New Object() {publicinfo})
                 Exit Sub
             End If
             If MySettingsConnectionStringReal.Length = 0 Then
@@ -650,7 +650,7 @@ Public Class FormRemoteConStrAgente
         Dim elapsedTime As String = String.Format("{0:00}'{1:00}", ts.Minutes, ts.Seconds)
         publicinfo = elapsedTime & " 保存数据： " & sync_count & NowMemory()
         If Me.InvokeRequired Then
-            Me.Invoke(New TestDelegate(AddressOf Me.show_info), New Object() {publicinfo})
+            Me.Invoke(New ShowInfoDelegate(AddressOf Me.show_info), New Object() {publicinfo})
         Else
             show_info(publicinfo)
         End If
