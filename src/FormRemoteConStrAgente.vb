@@ -175,18 +175,16 @@ Public Class FormRemoteConStrAgente
         End Try
     End Function
 
-    Function SQL_quiry(ByVal SqlConnection As String, ByVal Sql_str As String, Optional ByVal no_msg As Boolean = False) As String
+    Function SQL_quiry(ByVal ConnectionString As String, ByVal Sql_str As String, Optional ByVal no_msg As Boolean = False) As String
         If Sql_str.Length = 0 Then
             Return "false"
         End If
         Try
             System.Windows.Forms.Application.DoEvents()
-            Dim sqlconn As New SqlConnection(SqlConnection)
+            Dim sqlconn As New SqlConnection(ConnectionString)
             sqlconn.Open()
             Try
                 Dim sqlcom As New SqlCommand()
-                Dim retstring As String = ""
-                Dim Sql_str_show As String = ""
                 sqlcom.Connection = sqlconn
                 sqlcom.CommandTimeout = 600000
                 sqlcom.CommandText = Sql_str
@@ -222,12 +220,11 @@ Public Class FormRemoteConStrAgente
 #End Region
 
     '返回192.1268.1.4:12000
-    Public Function getRegDDNS(ByVal ip As String) As String
+    Public Function getRegDDNS(ByVal url As String) As String
         Try
-            Dim StrDownData As String = ip
             Dim httpReq As HttpWebRequest
             Dim httpResp As HttpWebResponse
-            httpReq = WebRequest.Create(StrDownData)
+            httpReq = WebRequest.Create(url)
             httpResp = httpReq.GetResponse()
             Dim respStream As Stream = httpResp.GetResponseStream()
             Dim respStreamReader As StreamReader = New StreamReader(respStream, System.Text.Encoding.Default)
@@ -248,8 +245,7 @@ Public Class FormRemoteConStrAgente
     '结果连接 192.168.1.2 or 192.168.1.2/sqlexpress 
     Function exp_sql_ConnectionString(ByVal DDNS As Boolean, ByVal ip As String, Optional ByVal name As String = "") As String
         Try
-            Dim str(6) As String
-            str = ip.Split(",")
+            Dim str() As String = ip.Split(",")
             Dim remoteservername As String = ip
             Dim dbname As String = "ds_shop"
             Dim port As String = "1433"
